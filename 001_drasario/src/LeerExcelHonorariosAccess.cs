@@ -133,28 +133,7 @@ while ((linea = file.ReadLine()) != null)
 			  string retenido = parrafo[8];
 			  string pagado = parrafo[9];
 
-			  // buscar_cuenta also sets auxiliar and centro2; when it finds no entry, those fields
-			  // keep the values from the previous payee.
-			  string cuenta = buscar_cuenta(rut, "RETENCIONES");
-
-			  sb.Append("[fila]");
-			  sb.Append("[numero]" + numfac + "[/numero]");
-			  sb.Append("[fecha_anulacion]" + fecha_anulacion + "[/fecha_anulacion]");
-			  sb.Append("[estado]" + estado_dte + "[/estado]");
-			  sb.Append("[soc]" + soc + "[/soc]");
-			  sb.Append("[fecha]" + fecha + "[/fecha]");
-			  // The estado tag is written twice per row, and the xlsx path does the same, so both
-			  // outputs keep one layout.
-			  sb.Append("[estado]" + estado_dte + "[/estado]");
-			  sb.Append("[rut]" + rut + "[/rut]");
-			  sb.Append("[razon_social]" + razon_social + "[/razon_social]");
-			  sb.Append("[bruto]" + bruto + "[/bruto]");
-			  sb.Append("[retenido]" + retenido + "[/retenido]");
-			  sb.Append("[pagado]" + pagado + "[/pagado]");
-			  sb.Append("[cuenta]" + cuenta + "[/cuenta]");
-			  sb.Append("[auxiliar]" + auxiliar + "[/auxiliar]");
-			  sb.Append("[centro_costo]" + centro2 + "[/centro_costo]");
-			  sb.Append("[/fila]");
+			  agregar_fila(sb, numfac, fecha, estado_dte, fecha_anulacion, rut, razon_social, soc, bruto, retenido, pagado);
 		  }
 
 		  sb.Append("[/tabla]");
@@ -246,24 +225,7 @@ ConnectToSql(strconexion);
 								string fecha_anulacion=	worksheet.Row( fila_factura ).Cell( 4 ).Value.ToString();	
 								string soc=	worksheet.Row( fila_factura ).Cell(7).Value.ToString();
 
-			                    string cuenta=buscar_cuenta(rut,"RETENCIONES"); 
-
-								sb.Append("[fila]");
-								sb.Append("[numero]" + nro_documento_cobro + "[/numero]");
-								sb.Append("[fecha_anulacion]" + fecha_anulacion + "[/fecha_anulacion]");
-								sb.Append("[estado]" + estado_dte + "[/estado]");
-								sb.Append("[soc]" + soc + "[/soc]");
-								sb.Append("[fecha]" + fecha_emision + "[/fecha]");
-								sb.Append("[estado]" + estado_dte + "[/estado]");
-								sb.Append("[rut]" + rut + "[/rut]");
-								sb.Append("[razon_social]" + razon_social + "[/razon_social]");
-								sb.Append("[bruto]" + strmontoneto + "[/bruto]");
-								sb.Append("[retenido]" + retenido + "[/retenido]");
-								sb.Append("[pagado]" + pagado + "[/pagado]");
-								sb.Append("[cuenta]" + cuenta + "[/cuenta]");
-								sb.Append("[auxiliar]" + auxiliar + "[/auxiliar]");
-								sb.Append("[centro_costo]" + centro2 + "[/centro_costo]");
-								sb.Append("[/fila]");
+								agregar_fila(sb, nro_documento_cobro, fecha_emision, estado_dte, fecha_anulacion, rut, razon_social, soc, strmontoneto, retenido, pagado);
 
 					  } //fin mayor a 6
 
@@ -292,19 +254,92 @@ public string procesar_xls(		string strempresa,
 		gstrconexion=strconexion;
 		ConnectToSql(strconexion);
 
-		// Opens the first sheet and returns "ok" without reading rows; the file stream and the
-		// connection are left open.
+		string strpais="";
+		string strrutmandante="";
+
+	      System.Text.StringBuilder sb = new System.Text.StringBuilder();
+	      sb.Append("[tabla]");
+
+		// Reads the first sheet of the Excel 97-2003 workbook, laid out as the .xlsx of
+		// procesar_xlsx; the workbook is read whole, so the stream is closed at once.
 		System.IO.FileStream file = new System.IO.FileStream(SaveLocation, System.IO.FileMode.Open, System.IO.FileAccess.Read);
 		var NPOI_Workbook2= new NPOI.HSSF.UserModel.HSSFWorkbook(file);
 		NPOI.HSSF.UserModel.HSSFSheet sheet2 = (NPOI.HSSF.UserModel.HSSFSheet)NPOI_Workbook2.GetSheetAt(0);
+		file.Close();
 
-		return "ok";
+		// NPOI counts rows and cells from 0; a missing row or cell reads as "".
+		for (int fila_factura = 1; fila_factura <= sheet2.LastRowNum + 1; ++fila_factura)
+				 {
+					NPOI.SS.UserModel.IRow row = sheet2.GetRow(fila_factura - 1);
+					Func<int, string> celda = columna => row?.GetCell(columna - 1)?.ToString() ?? "";
+
+					  if(fila_factura==1){
+						strpais	=		celda(1);
+					  }
+
+					  if(fila_factura==2){
+						strrutmandante	=		celda(1);
+						strrutmandante=strrutmandante.Replace("RUT","");
+						strrutmandante=strrutmandante.Replace(":","");
+						if(validar_rut(strrutmandante)==""){
+							 connx.Close();
+							 return "SIN RUT";
+						}
+					  }
+
+					  if(fila_factura>6)
+						 {
+							string fecha_emision="";
+							string nro_documento_cobro=celda(1);
+							if(!IsNumeric(nro_documento_cobro)) break;
+
+								 try {
+									fecha_emision=	row.GetCell( 1 ).DateCellValue.Value.ToString("dd-MM-yyyy");
+									}
+									catch (Exception) {
+										fecha_emision="";
+									}
+
+								agregar_fila(sb, nro_documento_cobro, fecha_emision, celda(3), celda(4), celda(5), celda(6), celda(7), celda(8), celda(9), celda(10));
+						 }
+				 }
+
+		sb.Append("[/tabla]");
+		connx.Close();
+		return sb.ToString();
 	}
 
 
 
 
 
+
+
+		// Writes one receipt as a [fila], with the account that buscar_cuenta finds for its RUT.
+		private void agregar_fila(System.Text.StringBuilder sb, string numfac, string fecha, string estado_dte, string fecha_anulacion, string rut, string razon_social, string soc, string bruto, string retenido, string pagado)
+		{
+			  // buscar_cuenta also sets auxiliar and centro2, which are empty when it finds no entry.
+			  string cuenta = buscar_cuenta(rut, "RETENCIONES");
+
+			  sb.Append("[fila]");
+			  sb.Append("[numero]" + numfac + "[/numero]");
+			  sb.Append("[fecha_anulacion]" + fecha_anulacion + "[/fecha_anulacion]");
+			  sb.Append("[estado]" + estado_dte + "[/estado]");
+			  sb.Append("[soc]" + soc + "[/soc]");
+			  sb.Append("[fecha]" + fecha + "[/fecha]");
+			  // The estado tag is written twice per row, as in every report, so all outputs keep one
+			  // layout.
+			  sb.Append("[estado]" + estado_dte + "[/estado]");
+			  sb.Append("[rut]" + rut + "[/rut]");
+			  sb.Append("[razon_social]" + razon_social + "[/razon_social]");
+			  sb.Append("[bruto]" + bruto + "[/bruto]");
+			  sb.Append("[retenido]" + retenido + "[/retenido]");
+			  sb.Append("[pagado]" + pagado + "[/pagado]");
+			  sb.Append("[cuenta]" + cuenta + "[/cuenta]");
+			  sb.Append("[auxiliar]" + auxiliar + "[/auxiliar]");
+			  sb.Append("[centro_costo]" + centro2 + "[/centro_costo]");
+			  sb.Append("[/fila]");
+		}
 
 
   public string validar_rut(string rut){
@@ -407,6 +442,7 @@ public string procesar_xls(		string strempresa,
         public string buscar_cuenta(string rut , string libro){
                 string cuenta;
 				cuenta="";
+				centro=centro2=req_auxiliar=auxiliar="";
 				if(rut!=""){
 					System.Text.StringBuilder strsql2 = new System.Text.StringBuilder();
 					// Takes the account data from the newest withholding voucher (by f_comp) for
@@ -437,8 +473,8 @@ public string procesar_xls(		string strempresa,
 					command.Parameters.AddWithValue("@rut_sin_puntos", rut.Replace(".",""));
 					using (System.Data.OleDb.OleDbDataReader reader = command.ExecuteReader())
 					{
-					// TOP 1 gives at most one row. With no row, the instance fields are left as
-					// they were and cuenta stays "".
+					// TOP 1 gives at most one row. With no row, the instance fields and cuenta
+					// stay "".
 					while (reader.Read())
 					{
 					   centro = reader["centro"].ToString();
@@ -516,6 +552,10 @@ public string procesar_xls(		string strempresa,
 				///PARA PROBAR MANDAR EL ARCHIVO
 				string file = @"C:\PRUEBA_65\formato_nuevo_o.xls";
 
+				// The report file and the connection string may be given as the first two arguments.
+				if (args.Length > 0) file = args[0];
+				if (args.Length > 1) strconexion = args[1];
+
 
  
 				LeerExcelHonorariosAccess leer = new LeerExcelHonorariosAccess();
@@ -523,7 +563,9 @@ public string procesar_xls(		string strempresa,
 
 				string salida="";
 
-				salida=leer.procesar("1" ,"1", strconexion ,file , "202010");
+				// An .xlsx is read as a workbook; any other file, the .xls example too, is the HTML export.
+				if (file.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase)) salida=leer.procesar_xlsx("1" ,"1", strconexion ,file , "202010");
+				else salida=leer.procesar("1" ,"1", strconexion ,file , "202010");
 				Console.WriteLine(salida);
 
 

@@ -1,0 +1,1 @@
+create table producto (codigo varchar(50) primary key);
