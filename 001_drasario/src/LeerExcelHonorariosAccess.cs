@@ -254,14 +254,14 @@ public string procesar_xls(		string strempresa,
 		gstrconexion=strconexion;
 		ConnectToSql(strconexion);
 
-		string strpais="";
 		string strrutmandante="";
 
 	      System.Text.StringBuilder sb = new System.Text.StringBuilder();
 	      sb.Append("[tabla]");
 
 		// Reads the first sheet of the Excel 97-2003 workbook, laid out as the .xlsx of
-		// procesar_xlsx; the workbook is read whole, so the stream is closed at once.
+		// procesar_xlsx (row 1, the country, is not needed); the workbook is read whole, so the
+		// stream is closed at once.
 		System.IO.FileStream file = new System.IO.FileStream(SaveLocation, System.IO.FileMode.Open, System.IO.FileAccess.Read);
 		var NPOI_Workbook2= new NPOI.HSSF.UserModel.HSSFWorkbook(file);
 		NPOI.HSSF.UserModel.HSSFSheet sheet2 = (NPOI.HSSF.UserModel.HSSFSheet)NPOI_Workbook2.GetSheetAt(0);
@@ -272,10 +272,6 @@ public string procesar_xls(		string strempresa,
 				 {
 					NPOI.SS.UserModel.IRow row = sheet2.GetRow(fila_factura - 1);
 					Func<int, string> celda = columna => row?.GetCell(columna - 1)?.ToString() ?? "";
-
-					  if(fila_factura==1){
-						strpais	=		celda(1);
-					  }
 
 					  if(fila_factura==2){
 						strrutmandante	=		celda(1);
