@@ -62,7 +62,7 @@ namespace drasario
 ConnectToSql(strconexion);
 
 
-System.IO.StreamReader file = new System.IO.StreamReader(SaveLocation, System.Text.Encoding.UTF8);
+using System.IO.StreamReader file = new System.IO.StreamReader(SaveLocation, System.Text.Encoding.UTF8);
 
 String content = System.IO.File.ReadAllText(SaveLocation);
 
@@ -81,8 +81,8 @@ while ((linea = file.ReadLine()) != null)
 			strrutmandante=linea.Replace("<tr><td colspan=\"10\">Contribuyente:","");
 			strrutmandante=strrutmandante.Replace("RUT :","");
 			System.Console.WriteLine(strrutmandante);
-			// validar_rut ignores the RUT passed in and only checks that admempresa has a
-			// commercial name; an empty name aborts with "SIN RUT".
+			// validar_rut looks up the company with this RUT in admempresa; a file of another
+			// taxpayer, or a company without a commercial name, aborts with "SIN RUT".
 			if(validar_rut(strrutmandante)==""){
 				connx.Close();
 				return "SIN RUT";
@@ -94,9 +94,9 @@ while ((linea = file.ReadLine()) != null)
 	      System.Text.StringBuilder sb = new System.Text.StringBuilder();
 	      sb.Append("[tabla]");
 
-		  // parts[1] is the text after the first "<strong>Pagado</strong>" header, so the header
-		  // cell must be present or this index throws.
-		  string tabla = parts[1];
+		  // parts[1] is the text after the first "<strong>Pagado</strong>" header; a report without
+		  // that header has no receipts and gives an empty table.
+		  string tabla = parts.Length > 1 ? parts[1] : "";
 		  tabla=tabla.Replace("\n","");
 		  tabla=tabla.Replace("\t","");
 		  // Removes the footnote text so it does not land in a column of the last row.
@@ -163,11 +163,11 @@ ConnectToSql(strconexion);
 	      sb.Append("[tabla]");
 
 				string strfile = SaveLocation;
-				var workbook = new ClosedXML.Excel.XLWorkbook(strfile);
+				using var workbook = new ClosedXML.Excel.XLWorkbook(strfile);
 				var worksheet = workbook.Worksheet( 1 );
 
-		        // LastRowUsed returns null on an empty sheet, and RowNumber then throws.
-		        var totalRows = worksheet.LastRowUsed().RowNumber();
+		        // LastRowUsed returns null on an empty sheet, which then has no rows to read.
+		        var totalRows = worksheet.LastRowUsed()?.RowNumber() ?? 0;
 
 				for (int fila_factura = 1; fila_factura <= totalRows; ++fila_factura)
 						 {
@@ -181,8 +181,8 @@ ConnectToSql(strconexion);
 
 							 if(fila_factura==2){
  						 		strrutmandante	=		worksheet.Row( fila_factura ).Cell(1).Value.ToString();				
-						   		// "RUT: 12.345.678-9" becomes " 12.345.678-9". Like the HTML path,
-						   		// the value only feeds validar_rut, which does not read it.
+						   		// "RUT: 12.345.678-9" becomes " 12.345.678-9", which validar_rut
+						   		// compares with the company's RUT, as the HTML path does.
 						   		strrutmandante=strrutmandante.Replace("RUT","");
 								strrutmandante=strrutmandante.Replace(":","");
 								if(validar_rut(strrutmandante)==""){
@@ -346,7 +346,9 @@ public string procesar_xls(		string strempresa,
 			rut=rut.Replace("<p>", "");
         System.Text.StringBuilder oblader = new System.Text.StringBuilder();
  		   oblader.Append(" select top 1 n_comercial from admempresa " );
-           string getxml=query(oblader.ToString() , connx , null);
+		   // The company's RUT may be stored with or without dots, as buscar_cuenta allows.
+		   oblader.Append(" where rut=? or rut=? " );
+           string getxml=query(oblader.ToString() , connx , null, rut, rut.Replace(".",""));
            XmlDocument docn = new XmlDocument();
 		   docn.LoadXml(getxml);
 				XmlNodeList filan=  docn.SelectNodes("tabla/fila");
@@ -380,9 +382,9 @@ public string procesar_xls(		string strempresa,
 
 		public string fecha_amd(string fecha)
 		{
-			// Turns dd-MM-yyyy into yyyyMMdd, so "05-10-2020" gives "20201005". The input needs at
-			// least 10 characters or Substring throws.
-			if (fecha.Length>6) fecha="" + fecha.Substring(6,4) + fecha.Substring(3,2)+ fecha.Substring(0,2);
+			// Turns dd-MM-yyyy into yyyyMMdd, so "05-10-2020" gives "20201005". Text shorter than 10
+			// characters gives "".
+			if (fecha.Length>9) fecha="" + fecha.Substring(6,4) + fecha.Substring(3,2)+ fecha.Substring(0,2);
 			else fecha="";
 			return fecha;
 		}
@@ -407,13 +409,15 @@ public string procesar_xls(		string strempresa,
 
 
 
-		public  static string query(string strsql ,System.Data.OleDb.OleDbConnection oconn, System.Data.OleDb.OleDbTransaction otrans)
+		public  static string query(string strsql ,System.Data.OleDb.OleDbConnection oconn, System.Data.OleDb.OleDbTransaction otrans, params object[] valores)
 		{
 			try
 			{
 
 				System.Data.OleDb.OleDbCommand  oled_com = new System.Data.OleDb.OleDbCommand(strsql, oconn);
 				oled_com.Transaction = otrans;
+				// Each value binds to the next "?" of the statement.
+				foreach (object valor in valores) oled_com.Parameters.AddWithValue("?", valor);
 
 				System.Data.OleDb.OleDbDataAdapter  adp = new System.Data.OleDb.OleDbDataAdapter(oled_com);
 

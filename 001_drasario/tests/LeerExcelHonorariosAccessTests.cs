@@ -26,7 +26,8 @@ public class LeerExcelHonorariosAccessTests
 		+ "[fila][numero]103[/numero][fecha_anulacion]08-10-2020[/fecha_anulacion][estado]ANULADA[/estado][soc]S[/soc][fecha]07-10-2020[/fecha][estado]ANULADA[/estado][rut]9.876.543-2[/rut][razon_social]LUIS SOTO[/razon_social][bruto]20000[/bruto][retenido]2150[/retenido][pagado]17850[/pagado][cuenta]2130[/cuenta][auxiliar][/auxiliar][centro_costo]CC3[/centro_costo][/fila]"
 		+ "[/tabla]";
 
-	static string Base(string nombre_empresa)
+	// The company is stored with its RUT without dots, as the database may hold it.
+	static string Base(string rut_empresa)
 	{
 		string ruta = Path.Combine(Path.GetTempPath(), "drasario-" + Guid.NewGuid() + ".db");
 		using (var conexion = new SqliteConnection("Data Source=" + ruta))
@@ -34,7 +35,7 @@ public class LeerExcelHonorariosAccessTests
 			conexion.Open();
 			var comando = conexion.CreateCommand();
 			comando.CommandText = File.ReadAllText("schema.sql") + @"
-				insert into admempresa values ('" + nombre_empresa + @"');
+				insert into admempresa values ('EMPRESA DE PRUEBA', '" + rut_empresa + @"');
 				insert into ctccomprmm values ('8', 'CT', '2020-01-10', 'BH', 1, 'RETENCIONES', '12.345.678-9');
 				insert into ctdcomprmm values ('8', 'CT', '2020-01-10', 'BH', 1, 1, '2110', 'CC1', 'AUX1');
 				insert into ctccomprmm values ('8', 'CT', '2020-06-30', 'BH', 2, 'RETENCIONES', '12.345.678-9');
@@ -47,11 +48,11 @@ public class LeerExcelHonorariosAccessTests
 		return "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + ruta;
 	}
 
-	static string Html()
+	static string Html(string encabezado = "<strong>Pagado</strong>")
 	{
 		string ruta = Path.Combine(Path.GetTempPath(), "drasario-" + Guid.NewGuid() + ".html");
-		string texto = "<html><body><table>\n<tr><td colspan=\"10\">Contribuyente:EMPRESA DE PRUEBA<br>\n<tr><td colspan=\"10\">RUT : 76.123.456-7\n"
-			+ "<tr><td>N°</td><td>Fecha</td><td>Estado</td><td>Fecha Anulación</td><td>Rut</td><td>Nombre</td><td>Soc.</td><td>Brutos</td><td>Retenido</td><td><strong>Pagado</strong></td></tr>\n";
+		string texto = "<html><body><table>\n<tr><td colspan=\"10\">Contribuyente:EMPRESA DE PRUEBA<br>\nRUT : 76.123.456-7<p>\n"
+			+ "<tr><td>N°</td><td>Fecha</td><td>Estado</td><td>Fecha Anulación</td><td>Rut</td><td>Nombre</td><td>Soc.</td><td>Brutos</td><td>Retenido</td><td>" + encabezado + "</td></tr>\n";
 		foreach (string[] boleta in Boletas)
 			texto += "<tr><td>" + string.Join("</td>\n\t<td>", boleta) + "</td></tr>\n";
 		File.WriteAllText(ruta, texto + "</table>\n(*) Los valores totales no consideran los montos de las boletas anuladas.\n</body></html>\n");
@@ -78,14 +79,16 @@ public class LeerExcelHonorariosAccessTests
 	[Fact]
 	public void ProcesarLeeElInformeHtml()
 	{
-		string salida = new LeerExcelHonorariosAccess().procesar("1", "1", Base("EMPRESA DE PRUEBA"), Html(), "202010");
+		string salida = new LeerExcelHonorariosAccess().procesar("1", "1", Base("76123456-7"), Html(), "202010");
 		Assert.Equal(Esperado, salida);
+		// A report without the Pagado header has no receipts to read.
+		Assert.Equal("[tabla][/tabla]", new LeerExcelHonorariosAccess().procesar("1", "1", Base("76123456-7"), Html("Pagado"), "202010"));
 	}
 
 	[Fact]
-	public void SinNombreDeEmpresaDaSinRut()
+	public void InformeDeOtroContribuyenteDaSinRut()
 	{
-		Assert.Equal("SIN RUT", new LeerExcelHonorariosAccess().procesar("1", "1", Base(""), Html(), "202010"));
+		Assert.Equal("SIN RUT", new LeerExcelHonorariosAccess().procesar("1", "1", Base("99999999-9"), Html(), "202010"));
 	}
 
 	[Fact]
@@ -100,7 +103,7 @@ public class LeerExcelHonorariosAccessTests
 		}
 		var consola = new StringWriter();
 		Console.SetOut(consola);
-		typeof(LeerExcelHonorariosAccess).GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new object[] { new[] { ruta, Base("EMPRESA DE PRUEBA") } });
+		typeof(LeerExcelHonorariosAccess).GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new object[] { new[] { ruta, Base("76123456-7") } });
 		Assert.Contains(Esperado, consola.ToString());
 	}
 
@@ -120,7 +123,7 @@ public class LeerExcelHonorariosAccessTests
 			else celda.SetCellValue((string)dato);
 		});
 		using (var archivo = File.Create(ruta)) libro.Write(archivo);
-		Assert.Equal(Esperado, new LeerExcelHonorariosAccess().procesar_xls("1", "1", Base("EMPRESA DE PRUEBA"), ruta, "202010"));
+		Assert.Equal(Esperado, new LeerExcelHonorariosAccess().procesar_xls("1", "1", Base("76123456-7"), ruta, "202010"));
 	}
 
 	[Fact]

@@ -152,6 +152,7 @@ Public Class Licencia
         End If
 
         rst = Nothing
+        ocon.Close()
         Return retorno
 
     End Function

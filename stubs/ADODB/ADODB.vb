@@ -19,6 +19,10 @@ Namespace ADODB
             Sqlite = New SqliteConnection("Data Source=" & CStr(cadena("Data Source")) & ";FailIfMissing=True")
             Sqlite.Open()
         End Sub
+
+        Public Sub Close()
+            Sqlite.Close()
+        End Sub
     End Class
 
     Public Class Command
