@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Reflection;
-using System.Xml;
 using ClosedXML.Excel;
 using drasario;
 using Microsoft.Data.Sqlite;
