@@ -344,11 +344,11 @@ public string procesar_xls(		string strempresa,
         rut=rut.Replace("'", "");
 		rut=rut.Trim();
 			rut=rut.Replace("<p>", "");
-        System.Text.StringBuilder oblader = new System.Text.StringBuilder();
- 		   oblader.Append(" select top 1 n_comercial from admempresa " );
+        System.Text.StringBuilder strsql = new System.Text.StringBuilder();
+ 		   strsql.Append(" select top 1 n_comercial from admempresa " );
 		   // The company's RUT may be stored with or without dots, as buscar_cuenta allows.
-		   oblader.Append(" where rut=? or rut=? " );
-           string getxml=query(oblader.ToString() , connx , null, rut, rut.Replace(".",""));
+		   strsql.Append(" where rut=? or rut=? " );
+           string getxml=query(strsql.ToString() , connx , null, rut, rut.Replace(".",""));
            XmlDocument docn = new XmlDocument();
 		   docn.LoadXml(getxml);
 				XmlNodeList filan=  docn.SelectNodes("tabla/fila");
