@@ -263,14 +263,14 @@ public string procesar_xls(		string strempresa,
 		// procesar_xlsx (row 1, the country, is not needed); the workbook is read whole, so the
 		// stream is closed at once.
 		System.IO.FileStream file = new System.IO.FileStream(SaveLocation, System.IO.FileMode.Open, System.IO.FileAccess.Read);
-		var NPOI_Workbook2= new NPOI.HSSF.UserModel.HSSFWorkbook(file);
-		NPOI.HSSF.UserModel.HSSFSheet sheet2 = (NPOI.HSSF.UserModel.HSSFSheet)NPOI_Workbook2.GetSheetAt(0);
+		var workbook= new NPOI.HSSF.UserModel.HSSFWorkbook(file);
+		var sheet = workbook.GetSheetAt(0);
 		file.Close();
 
 		// NPOI counts rows and cells from 0; a missing row or cell reads as "".
-		for (int fila_factura = 1; fila_factura <= sheet2.LastRowNum + 1; ++fila_factura)
+		for (int fila_factura = 1; fila_factura <= sheet.LastRowNum + 1; ++fila_factura)
 				 {
-					NPOI.SS.UserModel.IRow row = sheet2.GetRow(fila_factura - 1);
+					NPOI.SS.UserModel.IRow row = sheet.GetRow(fila_factura - 1);
 					Func<int, string> celda = columna => row?.GetCell(columna - 1)?.ToString() ?? "";
 
 					  if(fila_factura==2){
