@@ -162,8 +162,7 @@ ConnectToSql(strconexion);
 	      System.Text.StringBuilder sb = new System.Text.StringBuilder();
 	      sb.Append("[tabla]");
 
-				string strfile = SaveLocation;
-				using var workbook = new ClosedXML.Excel.XLWorkbook(strfile);
+				using var workbook = new ClosedXML.Excel.XLWorkbook(SaveLocation);
 				var worksheet = workbook.Worksheet( 1 );
 
 		        // LastRowUsed returns null on an empty sheet, which then has no rows to read.
@@ -396,7 +395,7 @@ public string procesar_xls(		string strempresa,
 			{
 				System.Data.OleDb.OleDbCommand  oled_com = new System.Data.OleDb.OleDbCommand(strsql, oconn);
 				oled_com.Transaction = otrans;
-				int rowsAffected1= oled_com.ExecuteNonQuery();
+				oled_com.ExecuteNonQuery();
 				oled_com=null;
 				return "OK";
 			}
