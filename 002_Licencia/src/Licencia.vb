@@ -64,7 +64,7 @@ Public Class Licencia
         ByVal nSize As Integer, ByVal lpFileName As String) As Long
     Private Declare Function WritePrivateProfileString Lib "Kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Long
 
-    Public Sub a(ByVal strconexion As String)
+    Public Sub conectar(ByVal strconexion As String)
         ocon.Open(strconexion)
     End Sub
     ''' <summary>
