@@ -382,7 +382,6 @@ L0:
     End Function
     Shared Sub Main()
         Dim strconexion As String
-        Dim archivo_unico As String
         Dim cmbbase, strano, strperiodo, txtarchivo As String
         strconexion = "provider=Microsoft.Jet.OLEDB.4.0; Data Source=C:\remuneracion2012\remuneracion_prod2012.mdb;Persist Security Info=False;"
         txtarchivo = "C:\PRUEBA_CARGA\archivo_trabajador.csv"
