@@ -117,14 +117,13 @@ namespace System.Data.OleDb
 			comando = selectCommand;
 		}
 
-		// Fills the table of that name, creating it when the DataSet lacks it.
+		// Fills a new table of that name; query gives each statement a DataSet of its own.
 		public int Fill(DataSet dataSet, string srcTable)
 		{
-			DataTable tabla = dataSet.Tables.Contains(srcTable) ? dataSet.Tables[srcTable] : dataSet.Tables.Add(srcTable);
-			int filas = tabla.Rows.Count;
+			DataTable tabla = dataSet.Tables.Add(srcTable);
 			using (SqliteDataReader lector = comando.Preparar().ExecuteReader())
 				tabla.Load(lector);
-			return tabla.Rows.Count - filas;
+			return tabla.Rows.Count;
 		}
 	}
 }
